@@ -1935,7 +1935,7 @@ Public Class clsConsole_ORIGINAL
                                                     Dim sPart2 As String = ""
                                                     sPart1 = System.Globalization.CultureInfo.CurrentCulture.TextInfo.ToTitleCase(sApLS(0).ToLower.Trim)
                                                     sPart2 = System.Globalization.CultureInfo.CurrentCulture.TextInfo.ToTitleCase(sApLS(1).ToLower.Trim)
-                                                    sLName = sPart1 & sPart2
+                                                    sLName = sPart1 & "'" & sPart2
                                                 End If
                                             End If
 
