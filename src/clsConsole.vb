@@ -402,7 +402,8 @@ Public Class clsConsole
             Dim s As String = System.Text.Encoding.ASCII.GetString(b)
             If String.IsNullOrEmpty(s) Then Return
 
-            Dim bComs() As String = s.Split(","c)
+            ' Commas inside double quotes stay in their field.
+            Dim bComs() As String = System.Text.RegularExpressions.Regex.Split(s, "(?<=^(?:[^""]*""[^""]*"")*[^""]*),")
             ' At least one comma is required. A packet carrying only a command, such as "$I"
             ' followed by CR, ends here.
             If bComs Is Nothing OrElse bComs.Length < 2 Then Return
@@ -1226,8 +1227,8 @@ Public Class clsConsole
 
             Dim flagStatus As String = SafeTrim(newValues(4)).ToUpper()
 
-            ' Matched after trimming and upper-casing, so "Green" works. Any other value raises no
-            ' event but is still stored in Data_Fields(4).
+            ' Matched after trimming and upper-casing, so "Green" works. An empty or any other
+            ' value raises AMB_RMon_NoFlag.
             Select Case flagStatus
                 Case "GREEN"
                     RaiseEvent DataEvent("AMB_RMon_GreenFlag")
@@ -1237,6 +1238,8 @@ Public Class clsConsole
                     RaiseEvent DataEvent("AMB_RMon_RedFlag")
                 Case "FINISH"
                     RaiseEvent DataEvent("AMB_RMon_FinishFlag")
+                Case Else
+                    RaiseEvent DataEvent("AMB_RMon_NoFlag")
             End Select
         End If
     End Sub

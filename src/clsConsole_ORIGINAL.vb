@@ -493,6 +493,8 @@ Public Class clsConsole_ORIGINAL
     Private lRaceField As New List(Of clsDriver)
     Private lPracticeField As New List(Of clsDriver)
     Private lDrivers As New List(Of clsDriver)
+    ' Held while a packet is parsed and while the timer builds the columns from the lists.
+    Private ReadOnly myListLock As New Object
 
     Private myINI As Boolean
 
@@ -649,7 +651,7 @@ Public Class clsConsole_ORIGINAL
     'be received or big errors on what should otherwise be clean data.  In this way, scoring 
     'software will know when to ignore that data and use the last good instance
     private Sub ParsePacket(ByVal b() As Byte)
-        ' The packet is split on every comma, with no special treatment inside quotes; field 0
+        ' The packet is split on every comma outside double quotes; field 0
         ' is the command including its '$'. The trailing CR stays on the last field, and the
         ' Trim calls in each command remove it. At least one field after the command is
         ' required; unknown commands and $COMP have no effect.
@@ -664,7 +666,7 @@ Public Class clsConsole_ORIGINAL
                 Exit Sub
             End If
 
-            Dim s() As String = sPacketStr.Split(",")
+            Dim s() As String = System.Text.RegularExpressions.Regex.Split(sPacketStr, "(?<=^(?:[^""]*""[^""]*"")*[^""]*),")
             If s Is Nothing OrElse s.Length < 2 Then
                 Exit Sub
             End If
@@ -688,19 +690,21 @@ Public Class clsConsole_ORIGINAL
             'PROCESS SCORING DATA SENT
             '###########################
 
-            Select Case sCMD.Trim.ToUpper
-                Case "$A" : Command_A(s1)
-                Case "$B" : Command_B(s1)
-                Case "$C" : Command_C(s1)
-                Case "$COMP"
-                Case "$E" : Command_E(s1)
-                Case "$F" : Command_F(s1)
-                Case "$G" : Command_G(s1)
-                Case "$H" : Command_H(s1)
-                Case "$I" : Command_I(s1)
-                Case "$J" : Command_J(s1)
-                    '###########################
-            End Select
+            SyncLock myListLock
+                Select Case sCMD.Trim.ToUpper
+                    Case "$A" : Command_A(s1)
+                    Case "$B" : Command_B(s1)
+                    Case "$C" : Command_C(s1)
+                    Case "$COMP"
+                    Case "$E" : Command_E(s1)
+                    Case "$F" : Command_F(s1)
+                    Case "$G" : Command_G(s1)
+                    Case "$H" : Command_H(s1)
+                    Case "$I" : Command_I(s1)
+                    Case "$J" : Command_J(s1)
+                        '###########################
+                End Select
+            End SyncLock
 
         Catch ex As Exception
             blnError = True
@@ -1059,14 +1063,15 @@ Public Class clsConsole_ORIGINAL
                         RaiseEvent DataEvent("AMB_RMon_OneLapToGo")
                     End If
                     ' Only a change of flag text raises an event, compared without case. An
-                    ' empty flag or text other than GREEN, YELLOW, RED or FINISH updates field
-                    ' 4 without any DataEvent.
-                    If Me.Data_Fields(4).Trim.ToUpper <> tempData(4).Trim.ToUpper AndAlso tempData(4).Trim.ToUpper <> "" Then
+                    ' empty flag or text other than GREEN, YELLOW, RED or FINISH raises
+                    ' AMB_RMon_NoFlag.
+                    If Me.Data_Fields(4).Trim.ToUpper <> tempData(4).Trim.ToUpper Then
                         Select Case tempData(4).Trim.ToUpper
                             Case "GREEN" : RaiseEvent DataEvent("AMB_RMon_GreenFlag")
                             Case "YELLOW" : RaiseEvent DataEvent("AMB_RMon_YellowFlag")
                             Case "RED" : RaiseEvent DataEvent("AMB_RMon_RedFlag")
                             Case "FINISH" : RaiseEvent DataEvent("AMB_RMon_FinishFlag")
+                            Case Else : RaiseEvent DataEvent("AMB_RMon_NoFlag")
                         End Select
                     End If
 
@@ -1592,14 +1597,20 @@ Public Class clsConsole_ORIGINAL
     ''' <summary>
     ''' System.Timers.Timer raises Elapsed on a thread-pool thread, so these DataReady events
     ''' come from a different thread than the PassByte caller. Stop and Start keep a slow build
-    ''' from overlapping the next tick. The 5000 ms interval sets how fast the extra rows
-    ''' rotate.
+    ''' from overlapping the next tick, and Start runs even after an exception. The lock keeps
+    ''' packets from changing the lists mid-build. The 5000 ms interval sets how fast the extra
+    ''' rows rotate.
     ''' </summary>
     Private Sub tmrBlockMove_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles tmrBlockMove.Elapsed
         tmrBlockMove.Stop()
-        Me.BuildPracticeColumns()
-        Me.BuildRaceColumns()
-        tmrBlockMove.Start()
+        Try
+            SyncLock myListLock
+                Me.BuildPracticeColumns()
+                Me.BuildRaceColumns()
+            End SyncLock
+        Finally
+            tmrBlockMove.Start()
+        End Try
     End Sub
 
     Private iNumStaticFieldRows As Integer = 10

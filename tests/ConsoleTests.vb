@@ -82,9 +82,10 @@ Public Class ConsoleTests
              "$F,002,""00:12:45"",""13:34:23"",""00:09:47"",""Yellow""",
              "$F,002,""00:12:45"",""13:34:23"",""00:09:47"",""Red""",
              "$F,001,""00:12:45"",""13:34:23"",""00:09:47"",""Red""",
-             "$F,000,""00:12:45"",""13:34:23"",""00:09:47"",""Finish""")
+             "$F,000,""00:12:45"",""13:34:23"",""00:09:47"",""Finish""",
+             "$F,000,""00:12:45"",""13:34:23"",""00:09:47"",""""")
         Assert.Equal({"AMB_RMon_GreenFlag", "AMB_RMon_YellowFlag", "AMB_RMon_RedFlag",
-                      "AMB_RMon_OneLapToGo", "AMB_RMon_FinishFlag"}, events)
+                      "AMB_RMon_OneLapToGo", "AMB_RMon_FinishFlag", "AMB_RMon_NoFlag"}, events)
     End Sub
 
     <Fact>
