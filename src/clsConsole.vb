@@ -111,7 +111,7 @@ Public Class clsConsole
     End Class
 #End Region
 
-#Region "Optimized Private Data Members"
+#Region "Private Data Members"
     ' Thread-safe collections for optimal driver management
     Private ReadOnly dataLock As New Object()
     Private driversByRegNum As New Dictionary(Of String, clsDriver)
@@ -168,7 +168,7 @@ Public Class clsConsole
         tmrBlockMove.Interval = iBlockMoveInterval
         tmrBlockMove.Enabled = True
 
-        ' Initialize optimized update timer
+        ' Initialize update timer
         updateTimer = New Timers.Timer(100) ' 100ms updates
         ' TriggerDataUpdate only sets a flag. DataReady fires at most once per 100 ms tick,
         ' however many packets arrived in between.
@@ -327,9 +327,9 @@ Public Class clsConsole
     End Function
 #End Region
 
-#Region "Optimized Serial Communication"
+#Region "Serial Communication"
     ''' <summary>
-    ''' Optimized byte processing with better state management
+    ''' Collects one packet from "$" to CR and hands it to ValidatePacket
     ''' </summary>
     Public Sub PassByte(ByVal bPass As Byte)
         Try
@@ -393,7 +393,7 @@ Public Class clsConsole
     End Function
 #End Region
 
-#Region "Optimized Packet Parsing"
+#Region "Packet Parsing"
     Private Sub ParsePacket(ByVal b() As Byte)
         Try
             If b Is Nothing OrElse b.Length = 0 Then Return
@@ -416,7 +416,7 @@ Public Class clsConsole
             Dim bParams(bComs.Length - 2) As String
             Array.Copy(bComs, 1, bParams, 0, bComs.Length - 1)
 
-            ' Process command with optimized handlers
+            ' Process command
             ProcessCommand(sCMD, bParams)
 
         Catch ex As Exception
@@ -428,34 +428,34 @@ Public Class clsConsole
         ' Unknown commands have no effect and flag no update.
         Select Case sCMD
             Case "$A" ' Vehicle Registration Information
-                Command_A_Optimized(bParams)
+                Command_A(bParams)
             Case "$B" ' Run ID and Run Description
-                Command_B_Optimized(bParams)
+                Command_B(bParams)
             Case "$C" ' Class Number
-                Command_C_Optimized(bParams)
+                Command_C(bParams)
             Case "$E" ' Event Information
-                Command_E_Optimized(bParams)
+                Command_E(bParams)
             Case "$F" ' Heartbeat
-                Command_F_Optimized(bParams)
+                Command_F(bParams)
             Case "$G" ' Race Position
-                Command_G_Optimized(bParams)
+                Command_G(bParams)
             Case "$H" ' Practice Position
-                Command_H_Optimized(bParams)
+                Command_H(bParams)
             Case "$I" ' Clear All Positions
-                Command_I_Optimized(bParams)
+                Command_I(bParams)
             Case "$J" ' Last Pass
-                Command_J_Optimized(bParams)
+                Command_J(bParams)
         End Select
     End Sub
 #End Region
 
-#Region "Optimized Command Handlers"
+#Region "Command Handlers"
     ''' <summary>
     ''' Needs seven parameters, and sMSG(2) is skipped. IsValidDriver requires both registration and
     ''' vehicle number. New names reach the top-ten fields only at the next $G or $H rebuild or the
     ''' next block move.
     ''' </summary>
-    Private Sub Command_A_Optimized(ByVal sMSG() As String)
+    Private Sub Command_A(ByVal sMSG() As String)
         ' // Vehicle Registration Information
         ' // (ETX)$A,[vehicleregistrationnumber],[vehiclenumber],"LOA",[firstname],[lastname],[nationality],[class]
         ' // Example: $A,NO-REG,999,"LOA",[firstname],[lastname],USA,A(ETX)
@@ -479,19 +479,19 @@ Public Class clsConsole
             End If
 
         Catch ex As Exception
-            LogError("Command_A_Optimized", ex)
+            LogError("Command_A", ex)
         End Try
     End Sub
 
-    Private Sub Command_F_Optimized(ByVal sMSG() As String)
-        ' // Heartbeat - Command_F_Optimized and Event Generator
+    Private Sub Command_F(ByVal sMSG() As String)
+        ' // Heartbeat - Command_F and Event Generator
         ' // (ETX)$F,[LapsToGo],[Timer],[Time of Day],[Race Time],[Race Flags]
         ' // Example: $F,0,1,9:16pm,1:41:30.778,5(ETX)
 
         If Not ValidateMessageLength(sMSG, 5) Then Return
 
         Try
-            ' Create array of cleaned values for efficient comparison
+            ' Create array of cleaned values for comparison
             Dim newValues(4) As String
             ' TrimLeadingZeros makes "01" and "1" compare equal and turns an empty value into "0".
             ' For example, "003" gives "3".
@@ -527,7 +527,7 @@ Public Class clsConsole
             End If
 
         Catch ex As Exception
-            LogError("Command_F_Optimized", ex)
+            LogError("Command_F", ex)
         End Try
     End Sub
 
@@ -535,7 +535,7 @@ Public Class clsConsole
     ''' Position must be numeric and the registration number non-empty, or the packet is ignored.
     ''' Missing laps or time become "-", which FormatTimeValue passes through unchanged.
     ''' </summary>
-    Private Sub Command_G_Optimized(ByVal sMSG() As String)
+    Private Sub Command_G(ByVal sMSG() As String)
         ' // Race Position
         ' // (ETX)$G,[position],[vehicleregnumber],[numberofLaps],[totaltime](ETX)
         ' // Example: $G,13,NO REG,63,+1:56:18.776(ETX)
@@ -570,7 +570,7 @@ Public Class clsConsole
             UpdateLastVehiclePass_G(driver)
 
         Catch ex As Exception
-            LogError("Command_G_Optimized", ex)
+            LogError("Command_G", ex)
         End Try
     End Sub
 
@@ -578,7 +578,7 @@ Public Class clsConsole
     ''' Same rules as $G: numeric position, non-empty registration number, and "-" for missing best
     ''' lap or time.
     ''' </summary>
-    Private Sub Command_H_Optimized(ByVal sMSG() As String)
+    Private Sub Command_H(ByVal sMSG() As String)
         ' // Practice Position
         ' // $H, Position, VehicleRegNum, BestLap, BestTime
         ' // Example: $H, 13, 3, 32, 1:15.555
@@ -607,7 +607,7 @@ Public Class clsConsole
             UpdateLastVehiclePass_H(driver)
 
         Catch ex As Exception
-            LogError("Command_H_Optimized", ex)
+            LogError("Command_H", ex)
         End Try
     End Sub
 
@@ -615,7 +615,7 @@ Public Class clsConsole
     ''' Only the stored lap time changes. No Data_Fields entry is written and no update is flagged.
     ''' The value appears at the next top-ten rebuild from $G or the next block move.
     ''' </summary>
-    Private Sub Command_J_Optimized(ByVal sMSG() As String)
+    Private Sub Command_J(ByVal sMSG() As String)
         ' // Single Pass
         ' // $J, RegNum, LapTime
         ' // Example: $J, NO REG, 1:15.555
@@ -638,11 +638,11 @@ Public Class clsConsole
             AddOrUpdateDriver(driver, "$J")
 
         Catch ex As Exception
-            LogError("Command_J_Optimized", ex)
+            LogError("Command_J", ex)
         End Try
     End Sub
 
-    Private Sub Command_B_Optimized(ByVal sMSG() As String)
+    Private Sub Command_B(ByVal sMSG() As String)
         ' // Run ID and Description
         ' // $B,[runid],[rundescription]
         ' // Example: $B,B1,PRACTICE #1
@@ -657,7 +657,7 @@ Public Class clsConsole
         TriggerDataUpdate()
     End Sub
 
-    Private Sub Command_C_Optimized(ByVal sMSG() As String)
+    Private Sub Command_C(ByVal sMSG() As String)
         ' // Class Number
         ' // $C,CLASSNUMBER, Description
         ' // Example: $C,12,Class "A"
@@ -670,7 +670,7 @@ Public Class clsConsole
         TriggerDataUpdate()
     End Sub
 
-    Private Sub Command_E_Optimized(ByVal sMSG() As String)
+    Private Sub Command_E(ByVal sMSG() As String)
         ' Track Name and Track Length
         ' $E,TRACKNAME,"[trackname]"
         ' $E,TRACKLENGTH,1.25
@@ -689,12 +689,12 @@ Public Class clsConsole
         TriggerDataUpdate()
     End Sub
 
-    Private Sub Command_I_Optimized(ByVal sMSG() As String)
+    Private Sub Command_I(ByVal sMSG() As String)
         PurgeAllData()
     End Sub
 #End Region
 
-#Region "Optimized Driver Management"
+#Region "Driver Management"
     ''' <summary>
     ''' Drivers are keyed by trimmed, upper-cased registration number, so "no reg" and "NO REG " are
     ''' the same driver. The first object stored for a key stays the stored object, and later
@@ -767,7 +767,7 @@ Public Class clsConsole
     End Function
 #End Region
 
-#Region "Optimized Position Updates"
+#Region "Position Updates"
     Private Sub UpdateRaceField(ByVal position As String, ByVal regNum As String)
         Dim racePos As Integer
         If Not Integer.TryParse(position, racePos) Then Return
@@ -807,7 +807,7 @@ Public Class clsConsole
     ''' <summary>
     ''' Layout for i from 0 to 9, positions 1 to 10: 100+i position, 110+i vehicle number, 120+i
     ''' registration, 130+i first name, 140+i last name, 150+i laps, 160+i total time, 171+i last
-    ''' lap. Index 170 is the rotating last-lap column from BuildRaceColumnsOptimized, which is why
+    ''' lap. Index 170 is the rotating last-lap column from BuildRaceColumns, which is why
     ''' last lap times start at 171.
     ''' </summary>
     Private Sub UpdateTop10RaceFields()
@@ -882,7 +882,7 @@ Public Class clsConsole
     End Sub
 #End Region
 
-#Region "Optimized Block Moving"
+#Region "Block Moving"
     Private WithEvents tmrBlockMove As New Timers.Timer()
     Private Const iBlockMoveInterval As Integer = 5000
     ''' <summary>
@@ -893,10 +893,9 @@ Public Class clsConsole
     Private Sub tmrBlockMove_Elapsed(sender As Object, e As Timers.ElapsedEventArgs) Handles tmrBlockMove.Elapsed
         tmrBlockMove.Stop()
         Try
-            ' Use the optimized block move method
             SyncLock dataLock
-                BuildPracticeColumnsOptimized()
-                BuildRaceColumnsOptimized()
+                BuildPracticeColumns()
+                BuildRaceColumns()
             End SyncLock
         Catch ex As Exception
             LogError("tmrBlockMove_Elapsed", ex)
@@ -917,7 +916,7 @@ Public Class clsConsole
     ''' always present, with "-" for empty slots, so every column keeps the same row count and the
     ''' rows line up. Runs under dataLock, taken by the caller.
     ''' </summary>
-    Private Sub BuildPracticeColumnsOptimized()
+    Private Sub BuildPracticeColumns()
         ' Pre-allocate StringBuilders for better performance
         Dim builders(9) As System.Text.StringBuilder
         For i As Integer = 0 To 9
@@ -1017,7 +1016,7 @@ Public Class clsConsole
     ''' Same scheme as the practice columns, but with eleven columns: Data_Fields 20 to 29, plus 170
     ''' for the last lap time.
     ''' </summary>
-    Private Sub BuildRaceColumnsOptimized()
+    Private Sub BuildRaceColumns()
         ' Pre-allocate StringBuilders for all Race columns
         Dim builders(10) As System.Text.StringBuilder
         For i As Integer = 0 To 10
@@ -1066,7 +1065,7 @@ Public Class clsConsole
 
             ' Add the driver information to the columns
             For shuffleCount As Integer = 0 To iNumOfAdditionalFieldBlockSize - 1
-                ' The rotation works as in BuildPracticeColumnsOptimized. With positions up to 14,
+                ' The rotation works as in BuildPracticeColumns. With positions up to 14,
                 ' the extra row cycles through 11 to 14.
                 Dim FieldPosition As Integer = iNumStaticFieldRows + iNextLine_RACE + shuffleCount
                 If FieldPosition <= maxFieldPosition Then
@@ -1115,14 +1114,14 @@ Public Class clsConsole
     End Sub
 #End Region
 
-#Region "Optimized Utility Functions"
+#Region "Utility Functions"
     Private Function ValidateMessageLength(ByVal sMSG() As String, ByVal minLength As Integer) As Boolean
         ' Extra trailing parameters are accepted. Only Nothing or too few parameters are rejected.
         Return sMSG IsNot Nothing AndAlso sMSG.Length >= minLength
     End Function
 
     Private Function GetCleanString(ByVal input As String, Optional ByVal defaultValue As String = "") As String
-        ' Clean and validate string with optimized null/empty handling
+        ' Clean and validate string
         If String.IsNullOrEmpty(input) Then Return defaultValue
 
         ' Removes every double quote, not only surrounding ones. A quoted LOA becomes LOA, and
@@ -1138,7 +1137,7 @@ Public Class clsConsole
     ''' and is emptied only by PurgeAllData.
     ''' </summary>
     Private Function GetCachedString(ByVal input As String) As String
-        ' Optimized string caching for common values
+        ' String caching for common values
         If String.IsNullOrEmpty(input) Then Return String.Empty
 
         SyncLock dataLock
