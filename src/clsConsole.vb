@@ -333,9 +333,7 @@ Public Class clsConsole
     ''' </summary>
     Public Sub PassByte(ByVal bPass As Byte)
         Try
-            Dim b As Byte = bPass
-
-            Select Case b
+            Select Case bPass
                 Case STX
                     ' Start of packet
                     rs = ReadState.StartFound
@@ -343,14 +341,14 @@ Public Class clsConsole
                     ' earlier, longer packet can never be found by ValidatePacket. A "$" that
                     ' arrives mid-packet discards what was collected so far and starts over.
                     ReDim myBytes(512)
-                    myBytes(0) = b
+                    myBytes(0) = bPass
                     rs = ReadState.InPacket
                     iNextBytePos = 1
 
                 Case ETX
                     ' End of packet
                     If iNextBytePos < 512 Then
-                        myBytes(iNextBytePos) = b
+                        myBytes(iNextBytePos) = bPass
                         rs = ReadState.EndReached
                         ValidatePacket(myBytes)
                     End If
@@ -358,7 +356,7 @@ Public Class clsConsole
                 Case Else
                     ' Regular data byte
                     If rs = ReadState.InPacket AndAlso iNextBytePos < 512 Then
-                        myBytes(iNextBytePos) = b
+                        myBytes(iNextBytePos) = bPass
                         iNextBytePos += 1
                     End If
             End Select
@@ -375,13 +373,13 @@ Public Class clsConsole
             ' is nothing to parse.
             If i <= 1 Then Return
 
-            Dim dTmp(i) As Byte
+            Dim packet(i) As Byte
             ' The copy runs up to and including the CR, so the last parameter ends with a CR.
             ' GetCleanString and SafeTrim remove it through Trim.
-            Array.Copy(b, 0, dTmp, 0, i + 1)
+            Array.Copy(b, 0, packet, 0, i + 1)
 
-            If dTmp IsNot Nothing AndAlso dTmp.Length > 0 Then
-                ParsePacket(dTmp)
+            If packet IsNot Nothing AndAlso packet.Length > 0 Then
+                ParsePacket(packet)
             End If
         Catch ex As Exception
             LogError("ValidatePacket", ex)
@@ -403,48 +401,48 @@ Public Class clsConsole
             If String.IsNullOrEmpty(s) Then Return
 
             ' Commas inside double quotes stay in their field.
-            Dim bComs() As String = System.Text.RegularExpressions.Regex.Split(s, "(?<=^(?:[^""]*""[^""]*"")*[^""]*),")
+            Dim packetFields() As String = System.Text.RegularExpressions.Regex.Split(s, "(?<=^(?:[^""]*""[^""]*"")*[^""]*),")
             ' At least one comma is required. A packet carrying only a command, such as "$I"
             ' followed by CR, ends here.
-            If bComs Is Nothing OrElse bComs.Length < 2 Then Return
+            If packetFields Is Nothing OrElse packetFields.Length < 2 Then Return
 
             ' Get command with caching for common commands
-            Dim sCMD As String = GetCachedString(SafeTrim(bComs(0)).ToUpper())
+            Dim sCMD As String = GetCachedString(SafeTrim(packetFields(0)).ToUpper())
             If String.IsNullOrEmpty(sCMD) Then Return
 
             ' Extract parameters
-            Dim bParams(bComs.Length - 2) As String
-            Array.Copy(bComs, 1, bParams, 0, bComs.Length - 1)
+            Dim parameters(packetFields.Length - 2) As String
+            Array.Copy(packetFields, 1, parameters, 0, packetFields.Length - 1)
 
             ' Process command
-            ProcessCommand(sCMD, bParams)
+            ProcessCommand(sCMD, parameters)
 
         Catch ex As Exception
             LogError("ParsePacket", ex)
         End Try
     End Sub
 
-    Private Sub ProcessCommand(ByVal sCMD As String, ByVal bParams() As String)
+    Private Sub ProcessCommand(ByVal sCMD As String, ByVal parameters() As String)
         ' Unknown commands have no effect and flag no update.
         Select Case sCMD
             Case "$A" ' Vehicle Registration Information
-                Command_A(bParams)
+                Command_A(parameters)
             Case "$B" ' Run ID and Run Description
-                Command_B(bParams)
+                Command_B(parameters)
             Case "$C" ' Class Number
-                Command_C(bParams)
+                Command_C(parameters)
             Case "$E" ' Event Information
-                Command_E(bParams)
+                Command_E(parameters)
             Case "$F" ' Heartbeat
-                Command_F(bParams)
+                Command_F(parameters)
             Case "$G" ' Race Position
-                Command_G(bParams)
+                Command_G(parameters)
             Case "$H" ' Practice Position
-                Command_H(bParams)
+                Command_H(parameters)
             Case "$I" ' Clear All Positions
-                Command_I(bParams)
+                Command_I(parameters)
             Case "$J" ' Last Pass
-                Command_J(bParams)
+                Command_J(parameters)
         End Select
     End Sub
 #End Region
@@ -707,11 +705,9 @@ Public Class clsConsole
 
         ' Update or add driver by registration number
         SyncLock dataLock
-            Dim existingDriver As clsDriver = Nothing
             If driversByRegNum.ContainsKey(regNum) Then
-                existingDriver = driversByRegNum(regNum)
                 ' Update existing driver
-                UpdateDriverData(existingDriver, driver, sCMD)
+                UpdateDriverData(driversByRegNum(regNum), driver, sCMD)
             Else
                 ' Add new driver
                 driversByRegNum(regNum) = driver
