@@ -523,7 +523,7 @@ Public Class clsConsole_ORIGINAL
         Dim i As Integer = 0
         For i = 0 To Me.Data_Fields.Length - 1
             If Me.Data_Fields(i) Is Nothing Then
-                Me.Data_Fields(i) = New String("#")
+                Me.Data_Fields(i) = "#"
             Else
                 Me.Data_Fields(i) = "#"
             End If
@@ -531,7 +531,7 @@ Public Class clsConsole_ORIGINAL
 
         ' The timer starts at construction, so column rebuilds and their DataReady events
         ' begin before any serial data arrives.
-        tmrBlockMove.Interval = 5000
+        tmrBlockMove.Interval = iBlockMoveInterval
         tmrBlockMove.Enabled = True
     End Sub
 
@@ -887,7 +887,7 @@ Public Class clsConsole_ORIGINAL
             If (i <> -255) Then
                 Dim y As Integer = 0
                 For y = 0 To i
-                    tempData(y) = New String("")
+                    tempData(y) = ""
                 Next
             End If
 
@@ -1018,7 +1018,7 @@ Public Class clsConsole_ORIGINAL
             If (i <> -255) Then
                 Dim iPos1 As Integer = 0
                 For iPos1 = 0 To i
-                    tempData(iPos1) = New String("")
+                    tempData(iPos1) = ""
                 Next
             End If
 
@@ -1752,8 +1752,8 @@ Public Class clsConsole_ORIGINAL
         Dim sClass As String = ""
         Dim sAdd As String = ""
         Dim sVRegNum As String = ""
-        Dim sR1 As String = ""
-        Dim sR2 As String = ""
+        Dim sRaceLaps As String = ""
+        Dim sRaceTime As String = ""
         Dim sLastLapTime As String = ""
 
         'Static fields scroll same reader position
@@ -1771,8 +1771,8 @@ Public Class clsConsole_ORIGINAL
                         sClass &= lRaceField.Item(i).ClassNumber.Trim & vbCrLf
                         sAdd &= lRaceField.Item(i).DriverAdditional.Trim & vbCrLf
                         sVRegNum &= lRaceField.Item(i).VehicleRegistrationNumber.Trim & vbCrLf
-                        sR1 &= lRaceField.Item(i).Race_NumberOfLaps.Trim & vbCrLf
-                        sR2 &= lRaceField.Item(i).Race_TotalTime.Trim & vbCrLf
+                        sRaceLaps &= lRaceField.Item(i).Race_NumberOfLaps.Trim & vbCrLf
+                        sRaceTime &= lRaceField.Item(i).Race_TotalTime.Trim & vbCrLf
                         sLastLapTime &= lRaceField.Item(i).Pass_LastLapTime.Trim & vbCrLf
                     Else
                         sPos &= "-" & vbCrLf
@@ -1783,8 +1783,8 @@ Public Class clsConsole_ORIGINAL
                         sClass &= "-" & vbCrLf
                         sAdd &= "-" & vbCrLf
                         sVRegNum &= "-" & vbCrLf
-                        sR1 &= "-" & vbCrLf
-                        sR2 &= "-" & vbCrLf
+                        sRaceLaps &= "-" & vbCrLf
+                        sRaceTime &= "-" & vbCrLf
                         sLastLapTime &= "-" & vbCrLf
                     End If
                 Else
@@ -1796,8 +1796,8 @@ Public Class clsConsole_ORIGINAL
                     sClass &= "-" & vbCrLf
                     sAdd &= "-" & vbCrLf
                     sVRegNum &= "-" & vbCrLf
-                    sR1 &= "-" & vbCrLf
-                    sR2 &= "-" & vbCrLf
+                    sRaceLaps &= "-" & vbCrLf
+                    sRaceTime &= "-" & vbCrLf
                     sLastLapTime &= "-" & vbCrLf
                 End If
 
@@ -1810,8 +1810,8 @@ Public Class clsConsole_ORIGINAL
                 sClass &= "-" & vbCrLf
                 sAdd &= "-" & vbCrLf
                 sVRegNum &= "-" & vbCrLf
-                sR1 &= "-" & vbCrLf
-                sR2 &= "-" & vbCrLf
+                sRaceLaps &= "-" & vbCrLf
+                sRaceTime &= "-" & vbCrLf
                 sLastLapTime &= "-" & vbCrLf
             End If
         Next
@@ -1834,8 +1834,8 @@ Public Class clsConsole_ORIGINAL
                         sClass &= lRaceField.Item(iNumStaticFieldRows + (iNextLine_RACE - 1)).ClassNumber.Trim & vbCrLf
                         sAdd &= lRaceField.Item(iNumStaticFieldRows + (iNextLine_RACE - 1)).DriverAdditional.Trim & vbCrLf
                         sVRegNum &= lRaceField.Item(iNumStaticFieldRows + (iNextLine_RACE - 1)).VehicleRegistrationNumber.Trim & vbCrLf
-                        sR1 &= lRaceField.Item(iNumStaticFieldRows + (iNextLine_RACE - 1)).Race_NumberOfLaps.Trim & vbCrLf
-                        sR2 &= lRaceField.Item(iNumStaticFieldRows + (iNextLine_RACE - 1)).Race_TotalTime.Trim & vbCrLf
+                        sRaceLaps &= lRaceField.Item(iNumStaticFieldRows + (iNextLine_RACE - 1)).Race_NumberOfLaps.Trim & vbCrLf
+                        sRaceTime &= lRaceField.Item(iNumStaticFieldRows + (iNextLine_RACE - 1)).Race_TotalTime.Trim & vbCrLf
                         sLastLapTime &= lRaceField.Item(iNumStaticFieldRows + (iNextLine_RACE - 1)).Pass_LastLapTime.Trim & vbCrLf
                         iNextLine_RACE += 1
                     End If
@@ -1858,8 +1858,8 @@ Public Class clsConsole_ORIGINAL
         Me.Data_Fields(25) = sClass
         Me.Data_Fields(26) = sAdd
         Me.Data_Fields(27) = sVRegNum
-        Me.Data_Fields(28) = sR1
-        Me.Data_Fields(29) = sR2
+        Me.Data_Fields(28) = sRaceLaps
+        Me.Data_Fields(29) = sRaceTime
 
         ' Field 170 holds the whole last-lap column; the per-row last lap times sit at
         ' 171-180.
